@@ -47,7 +47,7 @@ Public Class ReportList
         If sFolderId <> "" Then
             sSql = sSql & " WHERE FolderId = " & CLng(sFolderId)
         ElseIf sReportType <> "" Then
-            sSql = sSql & " WHERE ReportType = " & CLng(sReportType)
+            sSql = sSql & " WHERE r.ReportType = " & CLng(sReportType)
         End If
         sSql = sSql & " ORDER BY ReportName"
 
