@@ -63,6 +63,7 @@ Public Class Login
         Try
             GetSingleSqlValue = oCommand.ExecuteScalar()
         Catch e As Exception
+            oConnection.Close()
             Throw New Exception(e.Message & "; SQL: " & sSql)
         End Try
 
@@ -84,7 +85,7 @@ Public Class Login
 
         While oReader.Read()
             sUserName = oReader.GetValue(oReader.GetOrdinal("UserName"))
-            sb.Append("<option value=" & sUserName & ">" & sUserName & "</option>" & vbCrLf)
+            sb.Append("<option value=""" & Server.HtmlEncode(sUserName) & """>" & Server.HtmlEncode(sUserName) & "</option>" & vbCrLf)
         End While
 
         oReader.Close()

@@ -67,7 +67,7 @@ Public Class ReportList
 
             sb.Append("<tr>" & vbCrLf)
             sb.Append("<td><a href=" & Chr(34) & "javascript:" & sJsFunc & Chr(34) & ">" & sImg & "</a></td>" & vbCrLf)
-            sb.Append("<td><a href=" & Chr(34) & "javascript:" & sJsFunc & Chr(34) & ">" & sReportName & "</a></td>" & vbCrLf)
+            sb.Append("<td><a href=" & Chr(34) & "javascript:" & sJsFunc & Chr(34) & ">" & Server.HtmlEncode(sReportName) & "</a></td>" & vbCrLf)
 
             If bEditMode Then
                 Dim sEditImg As String          = "<IMG SRC='images/edit.gif' width=17 height=14 BORDER='0' title='Edit'>"
@@ -138,6 +138,7 @@ Public Class ReportList
         Try
             GetSingleSqlValue = oCommand.ExecuteScalar()
         Catch e As Exception
+            oConnection.Close()
             Throw New Exception(e.Message & "; SQL: " & sSql)
         End Try
 

@@ -58,6 +58,7 @@ Public Class WebForm1
         Try
             GetSingleSqlValue = oCommand.ExecuteScalar()
         Catch e As Exception
+            oConnection.Close()
             Throw New Exception(e.Message & "; SQL: " & sSql)
         End Try
 
@@ -97,7 +98,7 @@ Public Class WebForm1
         While oReader.Read()
             sUserId = oReader.GetValue(oReader.GetOrdinal("UserId"))
             sUserName = oReader.GetValue(oReader.GetOrdinal("UserName"))
-            sb.Append("<option value=" & sUserId & ">" & sUserName & "</option>" & vbCrLf)
+            sb.Append("<option value=" & sUserId & ">" & Server.HtmlEncode(sUserName) & "</option>" & vbCrLf)
         End While
 
         oReader.Close()

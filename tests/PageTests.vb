@@ -10,19 +10,41 @@ Public Module Site
     Public Function Post(ByVal sPath As String, ByVal sForm As String) As HttpResponseMessage
         Return oClient.PostAsync(sPath, New StringContent(sForm, Text.Encoding.ASCII, "application/x-www-form-urlencoded")).Result
     End Function
+
+    ' Runs SQL on the site's database, with the values as parameters @0, @1, ...
+    Public Sub Execute(ByVal sSql As String, ByVal ParamArray aValues() As Object)
+        Using oDb As New MySqlConnector.MySqlConnection("Server=127.0.0.1;Port=3306;User ID=reportportal;Password=rp-site-pass;Database=ReportPortal")
+            oDb.Open()
+            Dim oCommand As New MySqlConnector.MySqlCommand(sSql, oDb)
+            For i As Integer = 0 To aValues.Length - 1
+                oCommand.Parameters.AddWithValue("@" & i, aValues(i))
+            Next
+            oCommand.ExecuteNonQuery()
+        End Using
+    End Sub
 End Module
 
 Public Class LoginPageTests
     <Fact>
     Public Sub ListsUsersAndHandsAPickedUserToThePortalWithAToken()
         Dim sPage As String = GetPage("login.aspx")
-        Assert.Contains("<option value=admin>admin</option>", sPage)
-        Assert.Contains("<option value=guest>guest</option>", sPage)
+        Assert.Contains("<option value=""admin"">admin</option>", sPage)
+        Assert.Contains("<option value=""guest"">guest</option>", sPage)
 
         Dim oResponse As HttpResponseMessage = Post("login.aspx", "selUserName=guest&btnLogin=Login")
         Assert.Equal(Net.HttpStatusCode.Found, oResponse.StatusCode)
         Assert.Equal("/ReportPortal/login.aspx", oResponse.Headers.Location.OriginalString)
         Assert.Contains(oResponse.Headers.GetValues("Set-Cookie"), Function(c) Regex.IsMatch(c, "^token=[^;]+"))
+    End Sub
+
+    <Fact>
+    Public Sub ListsAUserNameWithASpaceAsOneValue()
+        Execute("INSERT INTO AppUser (UserName) VALUES (@0)", "Jane Doe")
+        Try
+            Assert.Contains("<option value=""Jane Doe"">Jane Doe</option>", GetPage("login.aspx"))
+        Finally
+            Execute("DELETE FROM AppUser WHERE UserName = @0", "Jane Doe")
+        End Try
     End Sub
 
     <Fact>
@@ -67,20 +89,24 @@ Public Class ReportListPageTests
 
     <Fact>
     Public Sub ShowsNoReportsWhenUrlIntegrationIsOff()
-        Using oDb As New MySqlConnector.MySqlConnection("Server=127.0.0.1;Port=3306;User ID=reportportal;Password=rp-site-pass;Database=ReportPortal")
-            oDb.Open()
-            Dim oSet As New MySqlConnector.MySqlCommand("UPDATE AppSettings SET ParamValue = @Value WHERE Param = 'URLIntegration'", oDb)
-            oSet.Parameters.AddWithValue("@Value", "False")
-            oSet.ExecuteNonQuery()
-            Try
-                Dim sPage As String = GetPage("reportList.aspx")
-                Assert.Contains("URL Integration is not enabled", sPage)
-                Assert.DoesNotContain("GetReport(1,0)", sPage)
-            Finally
-                oSet.Parameters("@Value").Value = "True"
-                oSet.ExecuteNonQuery()
-            End Try
-        End Using
+        Execute("UPDATE AppSettings SET ParamValue = @0 WHERE Param = 'URLIntegration'", "False")
+        Try
+            Dim sPage As String = GetPage("reportList.aspx")
+            Assert.Contains("URL Integration is not enabled", sPage)
+            Assert.DoesNotContain("GetReport(1,0)", sPage)
+        Finally
+            Execute("UPDATE AppSettings SET ParamValue = @0 WHERE Param = 'URLIntegration'", "True")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ShowsAReportNameAsText()
+        Execute("INSERT INTO Report (ReportName, ReportType, FolderId) VALUES (@0, 1, 3)", "Profit & Loss <Draft>")
+        Try
+            Assert.Contains(""">Profit &amp; Loss &lt;Draft&gt;</a>", GetPage("reportList.aspx?folderId=3"))
+        Finally
+            Execute("DELETE FROM Report WHERE FolderId = 3")
+        End Try
     End Sub
 End Class
 
@@ -91,5 +117,15 @@ Public Class WebForm1PageTests
         Assert.Contains("<option value=1>admin</option>", sPage)
         Assert.Contains("<option value=2>guest</option>", sPage)
         Assert.Matches("Token: [0-9a-f-]{36}<", sPage)
+    End Sub
+
+    <Fact>
+    Public Sub ShowsAUserNameAsText()
+        Execute("INSERT INTO AppUser (UserName) VALUES (@0)", "Ann <ops@example.com>")
+        Try
+            Assert.Contains(">Ann &lt;ops@example.com&gt;</option>", GetPage("webForm1.aspx"))
+        Finally
+            Execute("DELETE FROM AppUser WHERE UserName = @0", "Ann <ops@example.com>")
+        End Try
     End Sub
 End Class
