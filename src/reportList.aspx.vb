@@ -31,12 +31,12 @@ Public Class ReportList
 
     Public Function GetReportList() As String
 
-        Dim sUrl As String            = GetSetting("URLIntegration")
+        Dim sUrlIntegration As String = GetSetting("URLIntegration")
         Dim sReportType As String     = Request.QueryString("reportType")
         Dim sFolderId As String       = Request.QueryString("folderId")
         Dim bEditMode As Boolean      = (Request.QueryString("edit") = "1")
 
-        If sUrl <> "True" Then
+        If sUrlIntegration <> "True" Then
             Return "URL Integration is not enabled.  Please go to Admin > Settings > Security"
         End If
 
